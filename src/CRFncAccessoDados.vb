@@ -136,7 +136,7 @@ Public Class CRFncAccessoDados
                        " WHERE parGloNroSequencial=" & pNroParam
                 rsTmp = mCnx.Execute(sSQL, , 0)
                 If Not rsTmp.EOF Then
-                    rParam = Trim(CStr(rsTmp.Fields("parGloConteudoParam").Value)) & ""
+                    rParam = Trim("" & rsTmp.Fields("parGloConteudoParam").Value)
                 End If
 
             ElseIf pTipo = crEnumFAD_TipoGEF.cr1GEFEmpresa Then
@@ -146,7 +146,7 @@ Public Class CRFncAccessoDados
                        " AND parEmpNroSequencial=" & pNroParam
                 rsTmp = mCnx.Execute(sSQL, , 0)
                 If Not rsTmp.EOF Then
-                    rParam = Trim(CStr(rsTmp.Fields("parEmpConteudoParam").Value)) & ""
+                    rParam = Trim("" & rsTmp.Fields("parEmpConteudoParam").Value)
                 End If
 
             ElseIf pTipo = crEnumFAD_TipoGEF.cr2GEFFilial Then
@@ -158,7 +158,7 @@ Public Class CRFncAccessoDados
                        " AND parFilNroSequencial=" & pNroParam
                 rsTmp = mCnx.Execute(sSQL, , 0)
                 If Not rsTmp.EOF Then
-                    rParam = Trim(CStr(rsTmp.Fields("parFilConteudoParam").Value)) & ""
+                    rParam = Trim("" & rsTmp.Fields("parFilConteudoParam").Value)
                 End If
 
             End If
@@ -255,6 +255,7 @@ Err_Rtn:
         End If
 
 Exit_Proc:
+        If Not rsTmp Is Nothing Then rsTmp.Close()
         rsTmp = Nothing
 
         Exit Function
@@ -404,8 +405,7 @@ Err_Rtn:
 
         sCodEmpresa = mCodEmpresa
         ' The lookup first uses mCodEmpresa. When no rows come back, it is repeated with company
-        ' code "000". An empty result for a code other than mCodEmpresa leaves the loop with error
-        ' 224.
+        ' code "000". An empty result for "000" leaves the loop with error 224.
         Do
             sSQL = "SELECT tbfValorLimiteSup, tbfFatorMultiplic, tbfFatorDivisao, tbfValorSoma, tbfValorDeduzir, tbfTeto FROM TABELA_FAIXA  "
             sSQL = sSQL & " WHERE tbfCodEmpresa='" & fSQLTexto(sCodEmpresa) & "' "
@@ -451,7 +451,7 @@ Err_Rtn:
                     ' with 0, not error 224.
                     GoTo Exit_Faixa
                 Else
-                    If sCodEmpresa = mCodEmpresa Then
+                    If sCodEmpresa <> "000" Then
                         sCodEmpresa = "000"
                     Else
                         Exit Do
@@ -562,7 +562,7 @@ Err_Exit:
                     ' When no bracket covers p2, the factor stays 0 and the function returns True.
                     GoTo Exit_Faixa
                 Else
-                    If sCodEmpresa = mCodEmpresa Then
+                    If sCodEmpresa <> "000" Then
                         sCodEmpresa = "000"
                     Else
                         Exit Do
@@ -1161,6 +1161,7 @@ Err_Exit:
 Exit_Proc:
         ' The result comes from bOK, so an error path returns False.
         CR_fGetPerfisUsuario = bOK
+        If Not rsTmp Is Nothing Then rsTmp.Close()
         rsTmp = Nothing
 
         Exit Function
@@ -1195,13 +1196,14 @@ Err_Rtn:
 
         rsTmp = mCnx.Execute(sSQL, , 0)
         If rsTmp.EOF Then
-            Exit Function
+            GoTo Exit_Proc
         Else
             ' False only when EMPRESA has at least one row.
             CR_fCadastroVazio = False
         End If
 
 Exit_Proc:
+        If Not rsTmp Is Nothing Then rsTmp.Close()
         Exit Function
 
 Err_Rtn:

@@ -103,6 +103,9 @@ Public Class CRFncAccessoDadosTestes
             Assert.Equal(22, oFAD.CR_CodErro)
             Assert.False(oFAD.CR_fEnquadraValor(3000, 3000, 0, "15/03/2024", "", rValor))
             Assert.Equal(120, oFAD.CR_CodErro)
+            oFAD.CR_CodEmpresa = "000"
+            Assert.False(oFAD.CR_fEnquadraValor(3000, 3000, 0, "15/03/2024", "FGTS", rValor))
+            Assert.Equal(224, oFAD.CR_CodErro)
         End Using
     End Sub
 
@@ -113,6 +116,9 @@ Public Class CRFncAccessoDadosTestes
         Using oFAD As CRFncAccessoDados = NovaFAD()
             Assert.True(oFAD.CR_fEnquadraValorPerc(3000, 3001, 0, "15/03/2024", "INSS", rValor))
             Assert.Equal(10, rValor)
+            oFAD.CR_CodEmpresa = "000"
+            Assert.False(oFAD.CR_fEnquadraValorPerc(3000, 3000, 0, "15/03/2024", "FGTS", rValor))
+            Assert.Equal(224, oFAD.CR_CodErro)
         End Using
     End Sub
 
