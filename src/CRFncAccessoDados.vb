@@ -353,11 +353,11 @@ Err_Rtn:
     '=======================================================================
     '-----------------------  ENQUADRA VALOR PELO VALOR BASE --------------------------
     '=======================================================================
-    Public Function CR_fEnquadraValor(ByVal p1 As Double, _
-                                      ByVal p2 As Double, _
-                                      ByVal p3 As Short, _
-                                      ByVal p4 As String, _
-                                      ByVal P5 As String, _
+    Public Function CR_fEnquadraValor(ByVal pValor As Double, _
+                                      ByVal pSalBase As Double, _
+                                      ByVal pVigExata As Short, _
+                                      ByVal pDtVigencia As String, _
+                                      ByVal pCodTabela As String, _
                                       ByRef rRetorno As Double) As Boolean
 
         On Error GoTo Err_Rtn
@@ -383,25 +383,25 @@ Err_Rtn:
         End If
         ' This is set after connecting, so connection failures keep the location set by
         ' fMakeConexao.
-        mOndeOcorreu = "EnquadraValor: Tabela " & P5
+        mOndeOcorreu = "EnquadraValor: Tabela " & pCodTabela
 
         ' Validation failures use fixed codes with type 1 and an empty message, so the caller must
         ' supply the text for the code.
-        If Not IsDate6(p4) Then
+        If Not IsDate6(pDtVigencia) Then
             mCodErro = 22
             mMsgErro = ""
             mTipoErro = 1
             GoTo Err_Exit
         End If
-        If Len6(P5) = 0 Then
+        If Len6(pCodTabela) = 0 Then
             mCodErro = 120
             mMsgErro = ""
             mTipoErro = 1
             GoTo Err_Exit
         End If
 
-        rSalBase = p2
-        rValor = p1
+        rSalBase = pSalBase
+        rValor = pValor
 
         sCodEmpresa = mCodEmpresa
         ' The lookup first uses mCodEmpresa. When no rows come back, it is repeated with company
@@ -409,17 +409,17 @@ Err_Rtn:
         Do
             sSQL = "SELECT tbfValorLimiteSup, tbfFatorMultiplic, tbfFatorDivisao, tbfValorSoma, tbfValorDeduzir, tbfTeto FROM TABELA_FAIXA  "
             sSQL = sSQL & " WHERE tbfCodEmpresa='" & fSQLTexto(sCodEmpresa) & "' "
-            sSQL = sSQL & " AND tbfCodTabela='" & fSQLTexto(P5) & "'"
-            ' A p3 of 0 accepts every table version effective on or before p4. Any other p3
-            ' accepts only rows starting exactly on p4.
-            If Val(p3) = 0 Then
-                sSQL = sSQL & " AND tbfDtInicVigencia<=" & oDll.CR_FormatData(p4, mClasseBD)
+            sSQL = sSQL & " AND tbfCodTabela='" & fSQLTexto(pCodTabela) & "'"
+            ' A pVigExata of 0 accepts every table version effective on or before pDtVigencia. Any
+            ' other pVigExata accepts only rows starting exactly on pDtVigencia.
+            If Val(pVigExata) = 0 Then
+                sSQL = sSQL & " AND tbfDtInicVigencia<=" & oDll.CR_FormatData(pDtVigencia, mClasseBD)
             Else
-                sSQL = sSQL & " AND tbfDtInicVigencia=" & oDll.CR_FormatData(p4, mClasseBD)
+                sSQL = sSQL & " AND tbfDtInicVigencia=" & oDll.CR_FormatData(pDtVigencia, mClasseBD)
             End If
             ' Newest effective date comes first, with brackets in ascending order. Rows from older
             ' dates follow, so the scan reaches them only when no bracket of the newest date
-            ' covers p2.
+            ' covers pSalBase.
             sSQL = sSQL & " ORDER BY tbfDtInicVigencia DESC, tbfNroFaixa ASC"
             rsTmp = mCnx.Execute(sSQL, , 0)
 
@@ -428,13 +428,13 @@ Err_Rtn:
                 If Not .EOF Then
                     While Not .EOF
                         rValSup = oDll.CR_fFormataValor(.Fields(0).Value)
-                        ' The first bracket whose upper limit is at least p2 wins. The limit is
-                        ' inclusive: a base equal to it falls in that bracket.
+                        ' The first bracket whose upper limit is at least pSalBase wins. The limit
+                        ' is inclusive: a base equal to it falls in that bracket.
                         If rSalBase <= rValSup Then
                             nValFaixa = oDll.CR_fFormataValor(.Fields(1).Value)
                             nValDivisao = oDll.CR_fFormataValor(.Fields(2).Value)
-                            ' For example, p1 = 3000, factor 8 and divisor 100 give 240. Adding
-                            ' tbfValorSoma 10 and subtracting tbfValorDeduzir 0 gives 250, which
+                            ' For example, pValor = 3000, factor 8 and divisor 100 give 240.
+                            ' Adding tbfValorSoma 10 and subtracting tbfValorDeduzir 0 gives 250, which
                             ' is then capped at tbfTeto.
                             rCalculo = rValor * nValFaixa / nValDivisao
                             rSomar = oDll.CR_fFormataValor(.Fields(3).Value)
@@ -447,8 +447,8 @@ Err_Rtn:
                         End If
                         rsTmp.MoveNext()
                     End While
-                    ' When no bracket covers p2, rCalculo stays 0 and the function returns True
-                    ' with 0, not error 224.
+                    ' When no bracket covers pSalBase, rCalculo stays 0 and the function returns
+                    ' True with 0, not error 224.
                     GoTo Exit_Faixa
                 Else
                     If sCodEmpresa <> "000" Then
@@ -492,11 +492,11 @@ Err_Exit:
     '=======================================================================
     '----- CALCULA UM VALOR DE ACORDO COM SEU VALOR BASE -----
     '=======================================================================
-    Public Function CR_fEnquadraValorPerc(ByVal p1 As Double, _
-                                          ByVal p2 As Double, _
-                                          ByVal p3 As Short, _
-                                          ByVal p4 As String, _
-                                          ByVal P5 As String, _
+    Public Function CR_fEnquadraValorPerc(ByVal pValor As Double, _
+                                          ByVal pSalBase As Double, _
+                                          ByVal pVigExata As Short, _
+                                          ByVal pDtVigencia As String, _
+                                          ByVal pCodTabela As String, _
                                           ByRef rRetorno As Double) As Boolean
 
         On Error GoTo Err_Rtn
@@ -515,32 +515,32 @@ Err_Exit:
         If Not fMakeConexao Then
             GoTo Err_Exit
         End If
-        mOndeOcorreu = "EnquadraValorPerc: Tabela " & P5
+        mOndeOcorreu = "EnquadraValorPerc: Tabela " & pCodTabela
 
-        If Not IsDate(p4) Then
+        If Not IsDate(pDtVigencia) Then
             mCodErro = 22
             mMsgErro = ""
             mTipoErro = 1
             GoTo Err_Exit
         End If
-        If Len(P5) = 0 Then
+        If Len(pCodTabela) = 0 Then
             mCodErro = 120
             mMsgErro = ""
             mTipoErro = 1
             GoTo Err_Exit
         End If
 
-        rSalBase = p2
+        rSalBase = pSalBase
 
         sCodEmpresa = mCodEmpresa
         Do
             sSQL = "SELECT tbfValorLimiteSup, tbfFatorMultiplic FROM TABELA_FAIXA  "
             sSQL = sSQL & " WHERE tbfCodEmpresa='" & fSQLTexto(sCodEmpresa) & "' "
-            sSQL = sSQL & " AND tbfCodTabela='" & fSQLTexto(P5) & "'"
-            If Val(p3) = 0 Then
-                sSQL = sSQL & " AND tbfDtInicVigencia<=" & oDll.CR_FormatData(p4, mClasseBD)
+            sSQL = sSQL & " AND tbfCodTabela='" & fSQLTexto(pCodTabela) & "'"
+            If Val(pVigExata) = 0 Then
+                sSQL = sSQL & " AND tbfDtInicVigencia<=" & oDll.CR_FormatData(pDtVigencia, mClasseBD)
             Else
-                sSQL = sSQL & " AND tbfDtInicVigencia=" & oDll.CR_FormatData(p4, mClasseBD)
+                sSQL = sSQL & " AND tbfDtInicVigencia=" & oDll.CR_FormatData(pDtVigencia, mClasseBD)
             End If
             sSQL = sSQL & " ORDER BY tbfDtInicVigencia DESC, tbfNroFaixa ASC"
 
@@ -559,7 +559,8 @@ Err_Exit:
                         End If
                         rsTmp.MoveNext()
                     End While
-                    ' When no bracket covers p2, the factor stays 0 and the function returns True.
+                    ' When no bracket covers pSalBase, the factor stays 0 and the function returns
+                    ' True.
                     GoTo Exit_Faixa
                 Else
                     If sCodEmpresa <> "000" Then
@@ -1001,13 +1002,13 @@ Err_Rtn:
     '=======================================================================
     'Busca Rubrica a ser acumulada ------
     '=======================================================================
-    Public Function CR_fBuscaRubAcum(ByVal p7 As Integer,
-                                     ByVal P6 As Short,
-                                     ByVal P5 As Short,
-                                     ByVal p4 As Short,
-                                     ByVal p3 As Short,
-                                     ByVal p2 As String,
-                                     ByVal p1 As String,
+    Public Function CR_fBuscaRubAcum(ByVal pCodPessoa As Integer,
+                                     ByVal pNroMeses As Short,
+                                     ByVal pFuncao As Short,
+                                     ByVal pCodRubrica As Short,
+                                     ByVal pConvDias As Short,
+                                     ByVal pTipoFolha As String,
+                                     ByVal pDtReferencia As String,
                                      ByRef rRetorno As Double) As Boolean
 
         On Error GoTo Err_Rtn
@@ -1031,31 +1032,31 @@ Err_Rtn:
         End If
 
         '-------  Checa Data -------------
-        If Not IsDate6(p1) Then
+        If Not IsDate6(pDtReferencia) Then
             mCodErro = 22
             mMsgErro = ""
             mTipoErro = 1
             GoTo Err_Exit
         End If
         '-------  Checa Pessoa -------- 
-        If Val(p7) = 0 Then
+        If Val(pCodPessoa) = 0 Then
             mCodErro = 24
             mMsgErro = ""
             mTipoErro = 1
             GoTo Err_Exit
         End If
 
-        dtDtRefer = p1
-        ' A p2 starting with "@" carries its own window start in its last 10 characters. In that
-        ' case p2 is cleared, so no movTipoFolhaSecund filter is applied.
-        If Left(p2, 1) = "@" Then
-            dtDtInic = Right(p2, 10)
-            p2 = ""
+        dtDtRefer = pDtReferencia
+        ' A pTipoFolha starting with "@" carries its own window start in its last 10 characters. In
+        ' that case pTipoFolha is cleared, so no movTipoFolhaSecund filter is applied.
+        If Left(pTipoFolha, 1) = "@" Then
+            dtDtInic = Right(pTipoFolha, 10)
+            pTipoFolha = ""
         Else
-            ' The window runs from P6 months before p1 plus one day, up to p1, both ends
-            ' inclusive. For example, P6 = 3 and a reference on the 15th start the window on the
-            ' 16th, three months earlier.
-            dtDtInic = DateAdd6("m", P6 * -1, dtDtRefer)
+            ' The window runs from pNroMeses months before pDtReferencia plus one day, up to
+            ' pDtReferencia, both ends inclusive. For example, pNroMeses = 3 and a reference on the
+            ' 15th start the window on the 16th, three months earlier.
+            dtDtInic = DateAdd6("m", pNroMeses * -1, dtDtRefer)
             dtDtInic = DateAdd6("d", 1, dtDtInic)
         End If
         sSQL = "SELECT movReferencia, movValor, fihHorasDia "
@@ -1068,9 +1069,9 @@ Err_Rtn:
         sSQL = sSQL & " WHERE"
         sSQL = sSQL & " movDtLancamento >= " & oDll.CR_FormatData(dtDtInic, mClasseBD)
         sSQL = sSQL & " AND movDtLancamento <= " & oDll.CR_FormatData(dtDtRefer, mClasseBD)
-        If Len6(p2) <> 0 Then sSQL = sSQL & " AND movTipoFolhaSecund='" & fSQLTexto(p2) & "'"
-        sSQL = sSQL & " AND movCodPessoa=" & p7
-        sSQL = sSQL & " AND movCodRubrica=" & p4
+        If Len6(pTipoFolha) <> 0 Then sSQL = sSQL & " AND movTipoFolhaSecund='" & fSQLTexto(pTipoFolha) & "'"
+        sSQL = sSQL & " AND movCodPessoa=" & pCodPessoa
+        sSQL = sSQL & " AND movCodRubrica=" & pCodRubrica
         rTotal = 0
         rsTmp = mCnx.Execute(sSQL, , 0)
         With rsTmp
@@ -1078,10 +1079,10 @@ Err_Rtn:
             Dim pcValor As ADODB.Field = .Fields(1)
             Dim pcHorasDia As ADODB.Field = .Fields(2)
             While Not rsTmp.EOF
-                ' P5 = 0 sums movReferencia, optionally converted to days by p3. Any other P5 sums
-                ' movValor.
-                If P5 = 0 Then 'Função "Soma"
-                    If Val(p3) = 0 Then
+                ' pFuncao = 0 sums movReferencia, optionally converted to days by pConvDias. Any
+                ' other pFuncao sums movValor.
+                If pFuncao = 0 Then 'Função "Soma"
+                    If Val(pConvDias) = 0 Then
                         rTotal = rTotal + CDbl(oDll.CR_fFormataValor(pcReferencia.Value))
                     Else
                         If IsNull6(pcHorasDia.Value) Then
