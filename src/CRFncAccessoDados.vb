@@ -366,7 +366,7 @@ Err_Rtn:
         Dim sCodEmpresa As String
         Dim rsTmp As ADODB.Recordset
         Dim rValSup As Double
-        Dim nValFaixa As Single
+        Dim nValFator As Single
         Dim nValDivisao As Single
         Dim rSalBase As Double
         Dim rValor As Double
@@ -431,12 +431,12 @@ Err_Rtn:
                         ' The first bracket whose upper limit is at least pSalBase wins. The limit
                         ' is inclusive: a base equal to it falls in that bracket.
                         If rSalBase <= rValSup Then
-                            nValFaixa = oDll.CR_fFormataValor(.Fields(1).Value)
+                            nValFator = oDll.CR_fFormataValor(.Fields(1).Value)
                             nValDivisao = oDll.CR_fFormataValor(.Fields(2).Value)
                             ' For example, pValor = 3000, factor 8 and divisor 100 give 240.
                             ' Adding tbfValorSoma 10 and subtracting tbfValorDeduzir 0 gives 250, which
                             ' is then capped at tbfTeto.
-                            rCalculo = rValor * nValFaixa / nValDivisao
+                            rCalculo = rValor * nValFator / nValDivisao
                             rSomar = oDll.CR_fFormataValor(.Fields(3).Value)
                             rAdiminuir = oDll.CR_fFormataValor(.Fields(4).Value)
                             rCalculo = rCalculo + (rSomar - rAdiminuir)
@@ -800,10 +800,10 @@ Err_Rtn:
             End While
         End With
 
-        Dim rAfast As Short = 0
-        Dim rAfast2 As Short = 0
-        Dim rAfast1 As Short = 0
-        Dim rAfast3 As Short = 0
+        Dim nDiasAfast As Short = 0
+        Dim nAvosPerdidos As Short = 0
+        Dim nDiasLicMat As Short = 0
+        Dim nAvosLicMat As Short = 0
 
 
         '***************************
@@ -811,12 +811,13 @@ Err_Rtn:
         ''*************************
         For nMes = 1 To 12
             For nDia = 1 To 31
-                ' rAfast counts all absent days in the month. rAfast1 counts only type "04" days.
+                ' nDiasAfast counts all absent days in the month. nDiasLicMat counts only type "04"
+                ' days.
                 If aAfast(nMes, nDia) = 1 Or aAfast(nMes, nDia) = 4 Then
-                    rAfast = rAfast + 1
+                    nDiasAfast = nDiasAfast + 1
                 End If
                 If aAfast(nMes, nDia) = 4 Then
-                    rAfast1 = rAfast1 + 1
+                    nDiasLicMat = nDiasLicMat + 1
                 End If
             Next nDia
 
@@ -824,8 +825,8 @@ Err_Rtn:
             ' lost when the days up to pDtFinal minus the absences fall below 15.
             If nMes = Month(CDate(pDtFinal)) Then
                 If Day(CDate(pDtFinal)) >= 15 Then
-                    If Day(CDate(pDtFinal)) - rAfast < 15 Then
-                        rAfast2 = rAfast2 + 1
+                    If Day(CDate(pDtFinal)) - nDiasAfast < 15 Then
+                        nAvosPerdidos = nAvosPerdidos + 1
                     End If
                 End If
             Else
@@ -833,30 +834,30 @@ Err_Rtn:
                 ' For example, a 30-day month with 16 absent days leaves 14 and loses one; 15
                 ' absent days leaves 15 and keeps it. Months with no absences are therefore never
                 ' lost.
-                If oDll.CR_fUltimoDiaMes(nMes, Year(CDate(pDtInicio))) - rAfast < 15 Then
-                    rAfast2 = rAfast2 + 1
+                If oDll.CR_fUltimoDiaMes(nMes, Year(CDate(pDtInicio))) - nDiasAfast < 15 Then
+                    nAvosPerdidos = nAvosPerdidos + 1
                 End If
             End If
             ' The counters are reset per month so each month is judged alone.
-            rAfast = 0
+            nDiasAfast = 0
 
             If nMes = Month(CDate(pDtFinal)) Then
                 If Day(CDate(pDtFinal)) >= 15 Then
-                    If Day(CDate(pDtFinal)) - rAfast1 < 15 Then
-                        rAfast3 = rAfast3 + 1
+                    If Day(CDate(pDtFinal)) - nDiasLicMat < 15 Then
+                        nAvosLicMat = nAvosLicMat + 1
                     End If
                 End If
             Else
-                If oDll.CR_fUltimoDiaMes(nMes, Year(CDate(pDtInicio))) - rAfast1 < 15 Then
-                    rAfast3 = rAfast3 + 1
+                If oDll.CR_fUltimoDiaMes(nMes, Year(CDate(pDtInicio))) - nDiasLicMat < 15 Then
+                    nAvosLicMat = nAvosLicMat + 1
                 End If
             End If
-            rAfast1 = 0
+            nDiasLicMat = 0
         Next nMes
         ' rAvosLicMat is counted from type "04" days only. rAvosPerdidos is counted from all
         ' marked days.
-        rAvosLicMat = rAfast3
-        rAvosPerdidos = rAfast2
+        rAvosLicMat = nAvosLicMat
+        rAvosPerdidos = nAvosPerdidos
 
         CR_fAvosAfastamento = True
 
@@ -1017,10 +1018,10 @@ Err_Rtn:
         Dim dtDtRefer As String = ""
         mOndeOcorreu = "BuscaRubAcum"
         Dim rTotal As Double
-        ' rRetorno is read before it is zeroed. Its incoming value is kept in rTmp as the monthly
-        ' hours base, used when an entry has no fihHorasDia, so callers must load it before
+        ' rRetorno is read before it is zeroed. Its incoming value is kept in rHorasMes as the
+        ' monthly hours base, used when an entry has no fihHorasDia, so callers must load it before
         ' calling.
-        Dim rTmp As Double = rRetorno
+        Dim rHorasMes As Double = rRetorno
         mOndeOcorreu = "BuscaRubAcum"
         Dim rsTmp As ADODB.Recordset
 
@@ -1086,12 +1087,12 @@ Err_Rtn:
                         rTotal = rTotal + CDbl(oDll.CR_fFormataValor(pcReferencia.Value))
                     Else
                         If IsNull6(pcHorasDia.Value) Then
-                            If rTmp > 0 Then
+                            If rHorasMes > 0 Then
                                 ' With no header hours, the reference is converted using a 30-day
-                                ' month of rTmp hours. For example, 44 / (220 / 30) = 6.00. Each
-                                ' term is rounded to two decimals through a text round trip before
-                                ' it is added. Rows with rTmp <= 0 add nothing.
-                                rTotal = rTotal + CDbl(Format6(CDbl(oDll.CR_fFormataValor(pcReferencia.Value)) / (rTmp / 30), "##0.00", 0, 0))
+                                ' month of rHorasMes hours. For example, 44 / (220 / 30) = 6.00.
+                                ' Each term is rounded to two decimals through a text round trip
+                                ' before it is added. Rows with rHorasMes <= 0 add nothing.
+                                rTotal = rTotal + CDbl(Format6(CDbl(oDll.CR_fFormataValor(pcReferencia.Value)) / (rHorasMes / 30), "##0.00", 0, 0))
                             End If
                         Else
                             ' With header hours, the reference is divided by hours per day. For
