@@ -368,8 +368,6 @@ Err_Rtn:
         Dim rValSup As Double
         Dim nValFator As Single
         Dim nValDivisao As Single
-        Dim rSalBase As Double
-        Dim rValor As Double
         Dim rCalculo As Double
         Dim rSomar As Double
         Dim rAdiminuir As Double
@@ -400,9 +398,6 @@ Err_Rtn:
             GoTo Err_Exit
         End If
 
-        rSalBase = pSalBase
-        rValor = pValor
-
         sCodEmpresa = mCodEmpresa
         ' The lookup first uses mCodEmpresa. When no rows come back, it is repeated with company
         ' code "000". An empty result for "000" leaves the loop with error 224.
@@ -412,7 +407,7 @@ Err_Rtn:
             sSQL = sSQL & " AND tbfCodTabela='" & fSQLTexto(pCodTabela) & "'"
             ' A pVigExata of 0 accepts every table version effective on or before pDtVigencia. Any
             ' other pVigExata accepts only rows starting exactly on pDtVigencia.
-            If Val(pVigExata) = 0 Then
+            If pVigExata = 0 Then
                 sSQL = sSQL & " AND tbfDtInicVigencia<=" & oDll.CR_FormatData(pDtVigencia, mClasseBD)
             Else
                 sSQL = sSQL & " AND tbfDtInicVigencia=" & oDll.CR_FormatData(pDtVigencia, mClasseBD)
@@ -430,17 +425,17 @@ Err_Rtn:
                         rValSup = oDll.CR_fFormataValor(.Fields(0).Value)
                         ' The first bracket whose upper limit is at least pSalBase wins. The limit
                         ' is inclusive: a base equal to it falls in that bracket.
-                        If rSalBase <= rValSup Then
+                        If pSalBase <= rValSup Then
                             nValFator = oDll.CR_fFormataValor(.Fields(1).Value)
                             nValDivisao = oDll.CR_fFormataValor(.Fields(2).Value)
                             ' For example, pValor = 3000, factor 8 and divisor 100 give 240.
                             ' Adding tbfValorSoma 10 and subtracting tbfValorDeduzir 0 gives 250, which
                             ' is then capped at tbfTeto.
-                            rCalculo = rValor * nValFator / nValDivisao
+                            rCalculo = pValor * nValFator / nValDivisao
                             rSomar = oDll.CR_fFormataValor(.Fields(3).Value)
                             rAdiminuir = oDll.CR_fFormataValor(.Fields(4).Value)
                             rCalculo = rCalculo + (rSomar - rAdiminuir)
-                            If rCalculo > CDbl(oDll.CR_fFormataValor(.Fields(5).Value)) Then
+                            If rCalculo > oDll.CR_fFormataValor(.Fields(5).Value) Then
                                 rCalculo = oDll.CR_fFormataValor(.Fields(5).Value)
                             End If
                             GoTo Exit_Faixa
@@ -505,7 +500,6 @@ Err_Exit:
         Dim rsTmp As ADODB.Recordset
         Dim rValSup As Double
         Dim nValFator As Double
-        Dim rSalBase As Double
 
         CR_fEnquadraValorPerc = False
         sSQL = ""
@@ -530,14 +524,12 @@ Err_Exit:
             GoTo Err_Exit
         End If
 
-        rSalBase = pSalBase
-
         sCodEmpresa = mCodEmpresa
         Do
             sSQL = "SELECT tbfValorLimiteSup, tbfFatorMultiplic FROM TABELA_FAIXA  "
             sSQL = sSQL & " WHERE tbfCodEmpresa='" & fSQLTexto(sCodEmpresa) & "' "
             sSQL = sSQL & " AND tbfCodTabela='" & fSQLTexto(pCodTabela) & "'"
-            If Val(pVigExata) = 0 Then
+            If pVigExata = 0 Then
                 sSQL = sSQL & " AND tbfDtInicVigencia<=" & oDll.CR_FormatData(pDtVigencia, mClasseBD)
             Else
                 sSQL = sSQL & " AND tbfDtInicVigencia=" & oDll.CR_FormatData(pDtVigencia, mClasseBD)
@@ -551,7 +543,7 @@ Err_Exit:
                 If Not .EOF Then
                     While Not .EOF
                         rValSup = oDll.CR_fFormataValor(.Fields(0).Value)
-                        If rSalBase <= rValSup Then
+                        If pSalBase <= rValSup Then
                             ' CSng narrows the factor to Single precision before it is stored in a
                             ' Double.
                             nValFator = CSng(oDll.CR_fFormataValor(.Fields(1).Value))
@@ -617,7 +609,6 @@ Err_Exit:
         '-------  Faz Conexao com o Banco de Dados  ----------
         If fMakeConexao() Then
 
-            sSQL = "SELECT *"
             sSQL = "SELECT * FROM TIPO_PESSOA "
             sSQL = sSQL & " WHERE tppCodTipoPessoa = '" & fSQLTexto(pCodTpPes) & "'"
             rsTmp = mCnx.Execute(sSQL, , 0)
@@ -1015,14 +1006,12 @@ Err_Rtn:
         On Error GoTo Err_Rtn
         Dim sSQL As String = ""
         Dim dtDtInic As String = ""
-        Dim dtDtRefer As String = ""
         mOndeOcorreu = "BuscaRubAcum"
         Dim rTotal As Double
         ' rRetorno is read before it is zeroed. Its incoming value is kept in rHorasMes as the
         ' monthly hours base, used when an entry has no fihHorasDia, so callers must load it before
         ' calling.
         Dim rHorasMes As Double = rRetorno
-        mOndeOcorreu = "BuscaRubAcum"
         Dim rsTmp As ADODB.Recordset
 
         rRetorno = 0
@@ -1040,14 +1029,13 @@ Err_Rtn:
             GoTo Err_Exit
         End If
         '-------  Checa Pessoa -------- 
-        If Val(pCodPessoa) = 0 Then
+        If pCodPessoa = 0 Then
             mCodErro = 24
             mMsgErro = ""
             mTipoErro = 1
             GoTo Err_Exit
         End If
 
-        dtDtRefer = pDtReferencia
         ' A pTipoFolha starting with "@" carries its own window start in its last 10 characters. In
         ' that case pTipoFolha is cleared, so no movTipoFolhaSecund filter is applied.
         If Left(pTipoFolha, 1) = "@" Then
@@ -1057,7 +1045,7 @@ Err_Rtn:
             ' The window runs from pNroMeses months before pDtReferencia plus one day, up to
             ' pDtReferencia, both ends inclusive. For example, pNroMeses = 3 and a reference on the
             ' 15th start the window on the 16th, three months earlier.
-            dtDtInic = DateAdd6("m", pNroMeses * -1, dtDtRefer)
+            dtDtInic = DateAdd6("m", pNroMeses * -1, pDtReferencia)
             dtDtInic = DateAdd6("d", 1, dtDtInic)
         End If
         sSQL = "SELECT movReferencia, movValor, fihHorasDia "
@@ -1069,7 +1057,7 @@ Err_Rtn:
         sSQL = sSQL & " AND movTipoFolhaSecund=fihTipoFolhasecund)"
         sSQL = sSQL & " WHERE"
         sSQL = sSQL & " movDtLancamento >= " & oDll.CR_FormatData(dtDtInic, mClasseBD)
-        sSQL = sSQL & " AND movDtLancamento <= " & oDll.CR_FormatData(dtDtRefer, mClasseBD)
+        sSQL = sSQL & " AND movDtLancamento <= " & oDll.CR_FormatData(pDtReferencia, mClasseBD)
         If Len6(pTipoFolha) <> 0 Then sSQL = sSQL & " AND movTipoFolhaSecund='" & fSQLTexto(pTipoFolha) & "'"
         sSQL = sSQL & " AND movCodPessoa=" & pCodPessoa
         sSQL = sSQL & " AND movCodRubrica=" & pCodRubrica
@@ -1083,8 +1071,8 @@ Err_Rtn:
                 ' pFuncao = 0 sums movReferencia, optionally converted to days by pConvDias. Any
                 ' other pFuncao sums movValor.
                 If pFuncao = 0 Then 'Função "Soma"
-                    If Val(pConvDias) = 0 Then
-                        rTotal = rTotal + CDbl(oDll.CR_fFormataValor(pcReferencia.Value))
+                    If pConvDias = 0 Then
+                        rTotal = rTotal + oDll.CR_fFormataValor(pcReferencia.Value)
                     Else
                         If IsNull6(pcHorasDia.Value) Then
                             If rHorasMes > 0 Then
@@ -1092,17 +1080,17 @@ Err_Rtn:
                                 ' month of rHorasMes hours. For example, 44 / (220 / 30) = 6.00.
                                 ' Each term is rounded to two decimals through a text round trip
                                 ' before it is added. Rows with rHorasMes <= 0 add nothing.
-                                rTotal = rTotal + CDbl(Format6(CDbl(oDll.CR_fFormataValor(pcReferencia.Value)) / (rHorasMes / 30), "##0.00", 0, 0))
+                                rTotal = rTotal + CDbl(Format6(oDll.CR_fFormataValor(pcReferencia.Value) / (rHorasMes / 30), "##0.00", 0, 0))
                             End If
                         Else
                             ' With header hours, the reference is divided by hours per day. For
                             ' example, 16 / 8 = 2.00. This term is also rounded to two decimals
                             ' before summing.
-                            rTotal = rTotal + CDbl(Format6(CDbl(oDll.CR_fFormataValor(pcReferencia.Value)) / CDbl(oDll.CR_fFormataValor(pcHorasDia.Value)), "##0.00", 0, 0))
+                            rTotal = rTotal + CDbl(Format6(oDll.CR_fFormataValor(pcReferencia.Value) / oDll.CR_fFormataValor(pcHorasDia.Value), "##0.00", 0, 0))
                         End If
                     End If
                 Else 'Se a Funcao "Acumula"
-                    rTotal = rTotal + CDbl(oDll.CR_fFormataValor(pcValor.Value))
+                    rTotal = rTotal + oDll.CR_fFormataValor(pcValor.Value)
                 End If
                 rsTmp.MoveNext()
             End While
