@@ -423,13 +423,13 @@ Err_Rtn:
                 If Not .EOF Then
                     While Not .EOF
                         rValSup = oDll.CR_fFormataValor(.Fields(0).Value)
-                        ' The first bracket whose upper limit is at least pSalBase wins. The limit
-                        ' is inclusive: a base equal to it falls in that bracket.
+                        ' The first bracket whose upper limit is at least pSalBase wins. The limit is
+                        ' inclusive: a base equal to it falls in that bracket.
                         If pSalBase <= rValSup Then
                             nValFator = oDll.CR_fFormataValor(.Fields(1).Value)
                             nValDivisao = oDll.CR_fFormataValor(.Fields(2).Value)
-                            ' For example, pValor = 3000, factor 8 and divisor 100 give 240.
-                            ' Adding tbfValorSoma 10 and subtracting tbfValorDeduzir 0 gives 250, which
+                            ' For example, pValor = 3000, factor 8 and divisor 100 give 240. Adding
+                            ' tbfValorSoma 10 and subtracting tbfValorDeduzir 0 gives 250, which
                             ' is then capped at tbfTeto.
                             rCalculo = pValor * nValFator / nValDivisao
                             rSomar = oDll.CR_fFormataValor(.Fields(3).Value)
@@ -442,8 +442,8 @@ Err_Rtn:
                         End If
                         rsTmp.MoveNext()
                     End While
-                    ' When no bracket covers pSalBase, rCalculo stays 0 and the function returns
-                    ' True with 0, not error 224.
+                    ' When no bracket covers pSalBase, rCalculo stays 0 and the function returns True
+                    ' with 0, not error 224.
                     GoTo Exit_Faixa
                 Else
                     If sCodEmpresa <> "000" Then
@@ -1008,8 +1008,8 @@ Err_Rtn:
         Dim dtDtInic As String = ""
         mOndeOcorreu = "BuscaRubAcum"
         Dim rTotal As Double
-        ' rRetorno is read before it is zeroed. Its incoming value is kept in rHorasMes as the
-        ' monthly hours base, used when an entry has no fihHorasDia, so callers must load it before
+        ' rRetorno is read before it is zeroed. Its incoming value is kept in rHorasMes as the monthly
+        ' hours base, used when an entry has no fihHorasDia, so callers must load it before
         ' calling.
         Dim rHorasMes As Double = rRetorno
         Dim rsTmp As ADODB.Recordset
@@ -1077,9 +1077,9 @@ Err_Rtn:
                         If IsNull6(pcHorasDia.Value) Then
                             If rHorasMes > 0 Then
                                 ' With no header hours, the reference is converted using a 30-day
-                                ' month of rHorasMes hours. For example, 44 / (220 / 30) = 6.00.
-                                ' Each term is rounded to two decimals through a text round trip
-                                ' before it is added. Rows with rHorasMes <= 0 add nothing.
+                                ' month of rHorasMes hours. For example, 44 / (220 / 30) = 6.00. Each
+                                ' term is rounded to two decimals through a text round trip before
+                                ' it is added. Rows with rHorasMes <= 0 add nothing.
                                 rTotal = rTotal + CDbl(Format6(oDll.CR_fFormataValor(pcReferencia.Value) / (rHorasMes / 30), "##0.00", 0, 0))
                             End If
                         Else
